@@ -687,6 +687,9 @@ Public Class Frame
         val_BitDepth.ShowTickLabels = True
         val_BitDepth.Invalidate()
 
+        ' The output path follows the format, so Convert is enabled or not anew (pasted images
+        ' keep the state that MarkUserChange gives them).
+        If Not IsPastedImage Then UpdateButtonState()
         RebuildTarget()
     End Sub
 
@@ -1062,7 +1065,7 @@ Public Class Frame
             ' Entries like "1280 x 720 px" have no parentheses, so they are parsed here instead.
             ' Splitting on x gives 1280 and 720.
             If TW = 0 AndAlso TH = 0 AndAlso S.Contains(" x ") AndAlso S.Contains(" px") Then
-                Dim PixelParts() As String = S.Replace(" px", "").Trim().Split({"x"c, "X"c}, StringSplitOptions.TrimEntries)
+                Dim PixelParts() As String = S.Replace(" px", "").Trim().Split({"x"c, "X"c}, StringSplitOptions.None)
                 If PixelParts.Length = 2 Then
                     Integer.TryParse(PixelParts(0).Trim(), TW)
                     Integer.TryParse(PixelParts(1).Trim(), TH)
@@ -1090,7 +1093,7 @@ Public Class Frame
         Dim PRight As Integer = Selection.LastIndexOf(")"c)
         If PLeft < 0 OrElse PRight <= PLeft Then Return
         Dim Pixels As String = Selection.Substring(PLeft + 1, PRight - PLeft - 1).Trim()
-        Dim Parts() As String = Pixels.Split({"x"c, "X"c}, StringSplitOptions.TrimEntries)
+        Dim Parts() As String = Pixels.Split({"x"c, "X"c}, StringSplitOptions.None)
         If Parts.Length = 2 Then
             Integer.TryParse(Parts(0).Trim(), TargetW)
             Integer.TryParse(Parts(1).Trim(), TargetH)
@@ -1198,6 +1201,9 @@ Public Class Frame
             registry.Value("OutputFormat") = FormatIndex.ToString()
             registry.Value("AspectRatio") = If(AspectRatioList.SelectedItem?.ToString(), "Free ratio")
             registry.Value("Fit") = chk_Fit.Checked.ToString()
+            ' The command line reads the format as an extension and the mode as Fit or Fill.
+            registry.Value("Format") = GetOutputExtension().TrimStart("."c)
+            registry.Value("Mode") = If(chk_Fit.Checked, "Fit", "Fill")
             registry.Value("Quality") = val_Quality.Value.ToString()
             registry.Value("Hue") = val_Hue.Value.ToString()
             registry.Value("Saturation") = val_Saturation.Value.ToString()

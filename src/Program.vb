@@ -9,6 +9,7 @@ Module Program
 
     <STAThread()> Public Sub Main()
 
+        NativeLibraries.BindMagickToItself()
         Dim cmd As New CommandLineArgs
 
         ' -Reset: clear all saved settings
@@ -166,7 +167,7 @@ Module Program
                 ' Resize/Crop
                 Dim targetWidth As Integer = Args.IntValue("Width", 0)
                 Dim targetHeight As Integer = Args.IntValue("Height", 0)
-                Dim aspect As String = Args.Value("Aspect", RegVal(Reg, "Aspect", ""))
+                Dim aspect As String = Args.Value("Aspect", RegVal(Reg, "AspectRatio", ""))
                 Dim mode As String = Args.Value("Mode", RegVal(Reg, "Mode", "Fit"))
 
                 ' These two names mean no forced ratio, so Width and Height are left as given.
