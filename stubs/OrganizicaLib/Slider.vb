@@ -234,7 +234,7 @@ Public Class Slider
                     If ShowTickLabels Then
                         Dim TickText As String = If(Tick.Value Is Nothing, Tick.Key.ToString(), Tick.Value.Text)
                         Dim TextSize As Size = TextRenderer.MeasureText(TickText, Font)
-                        TextRenderer.DrawText(G, TickText, Font, New Point(X - TextSize.Width \ 2, Track.Bottom + 4), If(Greyed, Color.Gray, TextColor))
+                        TextRenderer.DrawText(G, TickText, Font, New Point(Math.Max(0, Math.Min(Width - TextSize.Width, X - TextSize.Width \ 2)), Track.Bottom + 4), If(Greyed, Color.Gray, TextColor))
                     End If
                 Next
             End Using
