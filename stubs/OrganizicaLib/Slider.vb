@@ -14,13 +14,14 @@ Public Class Slider
     Public Class SliderItem
         Public Property Value As Integer
         Public Property Text As String
-        Public Property Tag As Object
         Public Property Enabled As Boolean
 
+        ''' <summary>
+        ''' Tag is accepted as the callers pass it (Nothing); nothing here reads it.
+        ''' </summary>
         Public Sub New(Value As Integer, Text As String, Tag As Object, Enabled As Boolean)
             Me.Value = Value
             Me.Text = Text
-            Me.Tag = Tag
             Me.Enabled = Enabled
         End Sub
     End Class
@@ -141,9 +142,15 @@ Public Class Slider
     ''' </summary>
     Private Function Choosable(Wanted As Integer) As Integer
         If Items.Count = 0 Then Return Wanted
-        Dim Nearest As SliderItem = Items.Where(Function(Item) Item.Enabled AndAlso Item.Value >= MinimumValue AndAlso Item.Value <= MaximumValue).
-                                          OrderBy(Function(Item) Math.Abs(Item.Value - Wanted)).FirstOrDefault()
+        Dim Nearest As SliderItem = UserItems().OrderBy(Function(Item) Math.Abs(Item.Value - Wanted)).FirstOrDefault()
         Return If(Nearest Is Nothing, CurrentValue, Nearest.Value)
+    End Function
+
+    ''' <summary>
+    ''' The enabled items within Minimum..Maximum: the only values the user may choose.
+    ''' </summary>
+    Private Function UserItems() As IEnumerable(Of SliderItem)
+        Return Items.Where(Function(Item) Item.Enabled AndAlso Item.Value >= MinimumValue AndAlso Item.Value <= MaximumValue)
     End Function
 
     Private Sub MoveBy(Direction As Integer)
@@ -151,9 +158,8 @@ Public Class Slider
             Value = CurrentValue + Direction * SmallChange
             Return
         End If
-        Dim NextItem As SliderItem = Items.Where(Function(Item) Item.Enabled AndAlso Item.Value >= MinimumValue AndAlso Item.Value <= MaximumValue AndAlso
-                                                                Math.Sign(Item.Value - CurrentValue) = Direction).
-                                           OrderBy(Function(Item) Math.Abs(Item.Value - CurrentValue)).FirstOrDefault()
+        Dim NextItem As SliderItem = UserItems().Where(Function(Item) Math.Sign(Item.Value - CurrentValue) = Direction).
+                                                 OrderBy(Function(Item) Math.Abs(Item.Value - CurrentValue)).FirstOrDefault()
         If NextItem IsNot Nothing Then Value = NextItem.Value
     End Sub
 
