@@ -31,7 +31,7 @@ Public Class Frame
 
     Private BatchFiles As List(Of String) = Nothing
     ''' <summary>
-    ''' Nothing in this class clears this flag, and drops stay disabled once it is set.
+    ''' Drops stay disabled while it is set. Choosing a single image by double-click clears it.
     ''' </summary>
     Private IsBatchMode As Boolean = False
 
@@ -343,9 +343,9 @@ Public Class Frame
         'Width/height — if provided, select "Fixed Size" mode
         Dim WidthVal As Integer = Args.IntValue("Width", 0)
         Dim HeightVal As Integer = Args.IntValue("Height", 0)
-        ' Values must fit the boxes' 1..10000 range.
-        If WidthVal > 0 Then CustomWidthBox.Value = WidthVal
-        If HeightVal > 0 Then CustomHeightBox.Value = HeightVal
+        ' Values above the boxes' maximum of 10000 are clamped to it.
+        If WidthVal > 0 Then CustomWidthBox.Value = Math.Min(WidthVal, CustomWidthBox.Maximum)
+        If HeightVal > 0 Then CustomHeightBox.Value = Math.Min(HeightVal, CustomHeightBox.Maximum)
         ' Fixed Size is chosen only when both width and height are given.
         If WidthVal > 0 AndAlso HeightVal > 0 Then
             For i As Integer = 0 To AspectRatioList.Items.Count - 1
@@ -388,7 +388,12 @@ Public Class Frame
             O.Filter = "Image files|" & String.Join(";", InputExtensions.Select(Function(x) "*" & x)) & "|All files|*.*"
             ' The dialog starts in the last input folder, otherwise Pictures.
             O.InitialDirectory = If(InputFolder, Environment.GetFolderPath(Environment.SpecialFolder.MyPictures))
-            If O.ShowDialog() = DialogResult.OK Then LoadImage(O.FileName)
+            If O.ShowDialog() = DialogResult.OK Then
+                ' A single image chosen here ends a batch, so Convert saves this image.
+                IsBatchMode = False
+                DropZone.AllowDrop = True
+                LoadImage(O.FileName)
+            End If
         End Using
     End Sub
 
@@ -462,9 +467,11 @@ Public Class Frame
         Me.Cursor = Cursors.WaitCursor
         Try
 
-            'Destroy the current image as it will be replaced
+            'Destroy the current image once the new one has loaded; a file that fails to load
+            'leaves the current image in place
+            Dim LoadedImage As New MagickImage(FilePath)
             SourceImage?.Dispose()
-            SourceImage = New MagickImage(FilePath)
+            SourceImage = LoadedImage
             SourcePath = FilePath
             IsPastedImage = False
             InputFolder = IO.Path.GetDirectoryName(FilePath)
@@ -840,7 +847,8 @@ Public Class Frame
             For Each File As String In BatchFiles
                 Try
                     Dim BatchOutput As String = GetOutputPath(File)
-                    If BatchOutput IsNot Nothing Then
+                    ' A file whose output would be itself is skipped, so no original is overwritten.
+                    If BatchOutput IsNot Nothing AndAlso BatchOutput.ToLower() <> File.ToLower() Then
                         Using Img As New MagickImage(File)
                             ApplyCropResize(Img)
                             Dim Saturation As Double = CDbl(val_Saturation.Value - val_Saturation.Minimum) / CDbl(val_Saturation.Maximum - val_Saturation.Minimum) * 200.0
@@ -1186,8 +1194,8 @@ Public Class Frame
     Private Sub MarkUserChange()
         ' This applies only to pasted images, and never during a settings load.
         If IsPastedImage AndAlso Not LoadingSettings Then
-            ConvertButton.Text = "Convert"
-            SaveAsButton.Text = "Convert As..."
+            ConvertButton.Text = "Save"
+            SaveAsButton.Text = "Save As..."
             ConvertButton.Enabled = True
         End If
     End Sub

@@ -53,12 +53,18 @@ Module Program
             ' If conversion format is configured, use saved settings
             If reg.Value("Format") <> "" Then
                 Dim ExitCode As Integer = 0
-                ' The exit code becomes the largest value RunSingleFile returns. A missing file
-                ' sets it straight to 1. For example, results 0, 2 and 0 give 2.
+                ' A failure (1) wins over a capped bit depth (2), which wins over success. A
+                ' missing file, or one the batch would write over, sets it straight to 1. For
+                ' example, results 0, 2 and 0 give 2, and results 1 and 2 give 1.
                 For Each InputPath In cmd.InputFiles
-                    If File.Exists(InputPath) Then
+                    If File.Exists(InputPath) AndAlso cmd.OutputFile Is Nothing AndAlso
+                       Path.GetExtension(InputPath).TrimStart("."c).ToLower() = cmd.Value("Format", RegVal(reg, "Format", "jpg")).TrimStart("."c).ToLower() Then
+                        ' As in the window, a batch never writes over its own input files.
+                        Console.WriteLine($"Skipped, the output would overwrite the original: {InputPath}")
+                        ExitCode = 1
+                    ElseIf File.Exists(InputPath) Then
                         Dim result As Integer = RunSingleFile(InputPath, cmd, reg)
-                        If result > ExitCode Then ExitCode = result
+                        If result = 1 OrElse ExitCode = 0 Then ExitCode = result
                     Else
                         Console.WriteLine($"File not found: {InputPath}")
                         ExitCode = 1
@@ -147,19 +153,20 @@ Module Program
                 ' Hue
                 Dim hue As Integer = Args.IntValue("Hue",
                     CInt(Val(RegVal(Reg, "Hue", "0"))))
-                ' Modulate treats 100 percent as unchanged, so a hue of 20 becomes 120 percent.
+                ' Modulate treats 100 percent as unchanged and spans -180..180 with 0..200
+                ' percent, as the window's slider does, so a hue of 90 becomes 150 percent.
                 If hue <> 0 Then
                     image.Modulate(New Percentage(100), New Percentage(100),
-                                   New Percentage(100 + hue))
+                                   New Percentage(100 + hue / 1.8))
                     Console.WriteLine($"  Applied hue shift: {hue}")
                 End If
 
                 ' Saturation
                 Dim saturation As Integer = Args.IntValue("Saturation",
                     CInt(Val(RegVal(Reg, "Saturation", "0"))))
-                ' A saturation of -100 gives 0 percent, which removes all colour.
+                ' The same scale: a saturation of -180 gives 0 percent, which removes all colour.
                 If saturation <> 0 Then
-                    image.Modulate(New Percentage(100), New Percentage(100 + saturation),
+                    image.Modulate(New Percentage(100), New Percentage(100 + saturation / 1.8),
                                    New Percentage(100))
                     Console.WriteLine($"  Applied saturation: {saturation}")
                 End If
@@ -224,6 +231,10 @@ Module Program
                 ElseIf targetWidth > 0 Then
                     Dim ratio As Double = CDbl(targetWidth) / CDbl(image.Width)
                     image.Resize(CUInt(targetWidth), CUInt(image.Height * ratio))
+                    Console.WriteLine($"  Resized to {image.Width}x{image.Height}")
+                ElseIf targetHeight > 0 Then
+                    Dim ratio As Double = CDbl(targetHeight) / CDbl(image.Height)
+                    image.Resize(CUInt(image.Width * ratio), CUInt(targetHeight))
                     Console.WriteLine($"  Resized to {image.Width}x{image.Height}")
                 End If
 

@@ -66,11 +66,13 @@ Public Class FrameTests
     End Sub
 
     <Fact>
-    Public Sub UnsupportedExtensionLeavesTheLoadedImage()
+    Public Sub UnsupportedOrUnreadableFileLeavesTheLoadedImage()
         Dim Folder As String = NewFolder()
         Dim Source As String = MakeImage(Path.Combine(Folder, "photo.png"), 30, 20, ImageFormat.Png)
         Dim Other As String = Path.Combine(Folder, "notes.txt")
         File.WriteAllText(Other, "not an image")
+        Dim Broken As String = Path.Combine(Folder, "broken.png")
+        File.WriteAllText(Broken, "not an image either")
         WithFrame({Source},
             Sub(Shown)
                 Dim Preview As Image = Shown.DropZone.Image
@@ -79,6 +81,12 @@ Public Class FrameTests
                 Assert.Same(Preview, Shown.DropZone.Image)
                 Assert.Equal(New Size(30, 20), Shown.DropZone.Image.Size)
                 Assert.True(Shown.SaveAsButton.Enabled)
+
+                ' A supported extension that fails to load leaves the image to crop as well.
+                GetType(Frame).GetMethod("LoadImage", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Shown, {Broken})
+                Shown.chk_Fill.Checked = True
+                Shown.AspectRatioList.SelectedItem = "1:1"
+                Assert.Equal(New Size(20, 20), Shown.DropZone.Image.Size)
             End Sub)
     End Sub
 
@@ -91,6 +99,7 @@ Public Class FrameTests
                 Shown.OutputFormatList.SelectedItem = "PNG (.png)"
                 Shown.AspectRatioList.SelectedItem = "16:9"
                 Shown.chk_Fill.Checked = True
+                Shown.val_Hue.Value = 90
                 Shown.ConvertButton.PerformClick()
             End Sub)
         Assert.Equal(New Size(300, 169), ImageSize(Path.Combine(Folder, "photo.png")))
@@ -102,6 +111,42 @@ Public Class FrameTests
         Assert.Equal(0, Batch.Code)
         Assert.Equal(New Size(300, 169), ImageSize(Path.Combine(Folder, "a.png")))
         Assert.Equal(New Size(160, 90), ImageSize(Path.Combine(Folder, "b.png")))
+        ' The same picture as photo.jpg, recoloured by the same saved hue as in the window.
+        Using Window As New Bitmap(Path.Combine(Folder, "photo.png")), Batched As New Bitmap(Path.Combine(Folder, "a.png"))
+            Dim Expected As Color = Window.GetPixel(150, 80)
+            Dim Actual As Color = Batched.GetPixel(150, 80)
+            Assert.InRange(Math.Abs(CInt(Actual.R) - Expected.R) + Math.Abs(CInt(Actual.G) - Expected.G) + Math.Abs(CInt(Actual.B) - Expected.B), 0, 12)
+        End Using
+
+        ' A batch over the PNGs just written would write each over itself: both stay as they are.
+        Dim Written As Byte() = File.ReadAllBytes(Path.Combine(Folder, "a.png"))
+        Dim Again = RunAspecta(Environment.GetFolderPath(Environment.SpecialFolder.Personal), Path.Combine(Folder, "a.png"), Path.Combine(Folder, "b.png"))
+        Assert.Equal(1, Again.Code)
+        Assert.Contains("Skipped, the output would overwrite the original", Again.Output)
+        Assert.Equal(Written, File.ReadAllBytes(Path.Combine(Folder, "a.png")))
+    End Sub
+
+    <Fact>
+    Public Sub BatchLeavesInputsInTheChosenFormatAndEndsWhenOneImageIsChosen()
+        Dim Folder As String = NewFolder()
+        Dim First As String = MakeImage(Path.Combine(Folder, "a.png"), 30, 20, ImageFormat.Png)
+        Dim Second As String = MakeImage(Path.Combine(Folder, "b.jpg"), 16, 20, ImageFormat.Jpeg)
+        Dim Chosen As String = MakeImage(Path.Combine(Folder, "c.bmp"), 12, 10, ImageFormat.Bmp)
+        Dim Original As Byte() = File.ReadAllBytes(First)
+        ' b.jpg first: the window shows it, so Convert stays enabled for PNG.
+        WithFrame({Second, First},
+            Sub(Shown)
+                Shown.OutputFormatList.SelectedItem = "PNG (.png)"
+                Shown.ConvertButton.PerformClick()
+                Assert.Equal(Original, File.ReadAllBytes(First))
+                Assert.Equal(New Size(16, 20), ImageSize(Path.Combine(Folder, "b.png")))
+
+                ' A double-click on the drop zone, with c.bmp chosen in the Open dialog.
+                GetType(Control).GetMethod("OnDoubleClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Shown.DropZone, {EventArgs.Empty})
+                Assert.Equal(New Size(12, 10), Shown.DropZone.Image.Size)
+                Shown.ConvertButton.PerformClick()
+                Assert.Equal(New Size(12, 10), ImageSize(Path.Combine(Folder, "c.png")))
+            End Sub, Chosen)
     End Sub
 
 End Class

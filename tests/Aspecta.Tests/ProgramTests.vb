@@ -29,6 +29,11 @@ Public Class ProgramTests
             Assert.Equal(ImageFormat.Png, Written.RawFormat)
             Assert.Equal(New Size(200, 200), Written.Size)
         End Using
+
+        ' A height alone keeps the source's ratio.
+        Dim Lower As String = Path.Combine(Folder, "lower.png")
+        Assert.Equal(0, RunAspecta(Folder, Source, "-Display=None", "-Height=100", "-Output=" & Lower).Code)
+        Assert.Equal(New Size(150, 100), ImageSize(Lower))
     End Sub
 
     <Fact>

@@ -70,10 +70,11 @@ Friend Module TestSupport
 
     ''' <summary>
     ''' Creates Frame with the arguments the program would hand it, shows it and runs Body on an
-    ''' STA thread of its own. Any dialog that opens meanwhile is closed, as a user pressing OK.
+    ''' STA thread of its own. Any dialog that opens meanwhile is closed, as a user pressing OK,
+    ''' but an Open file dialog, given ChosenFile, is answered with that file as a user types it.
     ''' Settings saved earlier are cleared first.
     ''' </summary>
-    Friend Sub WithFrame(Args() As String, Body As Action(Of Frame))
+    Friend Sub WithFrame(Args() As String, Body As Action(Of Frame), Optional ChosenFile As String = Nothing)
         Dim Failure As Exception = Nothing
         Dim Worker As New Thread(
             Sub()
@@ -81,7 +82,7 @@ Friend Module TestSupport
                     Call New OrganizicaLib.SystemRegistry("Aspecta", "Organizica").DeleteApp()
                     NativeLibraries.BindMagickToItself()
                     Using Closer As New Windows.Forms.Timer With {.Interval = 200}, Shown As New Frame(New OrganizicaLib.CommandLineArgs(Args))
-                        AddHandler Closer.Tick, Sub() Application.OpenForms.Cast(Of Form).Where(Function(F) F IsNot Shown).ToList().ForEach(Sub(F) F.Close())
+                        AddHandler Closer.Tick, Sub() Application.OpenForms.Cast(Of Form).Where(Function(F) F IsNot Shown).ToList().ForEach(Sub(F) Answer(F, ChosenFile))
                         Closer.Start()
                         Shown.Show()
                         Application.DoEvents()
@@ -96,6 +97,15 @@ Friend Module TestSupport
         Worker.Start()
         Worker.Join()
         If Failure IsNot Nothing Then Throw New Exception(Failure.ToString(), Failure)
+    End Sub
+
+    Private Sub Answer(Dialog As Form, ChosenFile As String)
+        If ChosenFile Is Nothing OrElse Dialog.Text <> "Open" Then
+            Dialog.Close()
+            Return
+        End If
+        Dialog.Controls.OfType(Of ComboBox).First(Function(Box) Box.DropDownStyle = ComboBoxStyle.DropDown).Text = ChosenFile
+        Dialog.Controls.OfType(Of Button).First(Function(Pressed) Pressed.Text = "Open").PerformClick()
     End Sub
 
 End Module
