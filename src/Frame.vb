@@ -171,8 +171,8 @@ Public Class Frame
             Tips?.SetToolTip(DropZone, "")
 
             ' 32-bit is always available for pasted images
-            val_BitDepth.Maximum = 4
-            val_BitDepth.Value = 4
+            val_BitDepth.Maximum = BitDepths.Bit32
+            val_BitDepth.Value = BitDepths.Bit32
             val_BitDepth.ValueDisplay = "32-bit"
 
             FilterAspectRatios()
@@ -225,16 +225,16 @@ Public Class Frame
         AspectRatioList.SelectedIndex = 0
         ' Item values 1..4 stand for 8x that many bits. The format handler and the save code both
         ' rely on this.
-        val_BitDepth.Items.Add(New Slider.SliderItem(1, "8-bit", Nothing, True))
-        val_BitDepth.Items.Add(New Slider.SliderItem(2, "16-bit", Nothing, True))
-        val_BitDepth.Items.Add(New Slider.SliderItem(3, "24-bit", Nothing, True))
-        val_BitDepth.Items.Add(New Slider.SliderItem(4, "32-bit", Nothing, True))
+        val_BitDepth.Items.Add(New Slider.SliderItem(BitDepths.Bit8, "8-bit", Nothing, True))
+        val_BitDepth.Items.Add(New Slider.SliderItem(BitDepths.Bit16, "16-bit", Nothing, True))
+        val_BitDepth.Items.Add(New Slider.SliderItem(BitDepths.Bit24, "24-bit", Nothing, True))
+        val_BitDepth.Items.Add(New Slider.SliderItem(BitDepths.Bit32, "32-bit", Nothing, True))
         val_BitDepth.ShowTicks = True
         val_BitDepth.ShowTickLabels = True
         ' A different value is set first so that 4, already set by the designer, is applied as a
         ' new value.
         val_BitDepth.Value = 0
-        val_BitDepth.Value = 4
+        val_BitDepth.Value = BitDepths.Bit32
         ' The orientation grid only matters when filling, because fit has no excess to crop.
         CropOrientation.Enabled = chk_Fill.Checked
 
@@ -440,7 +440,7 @@ Public Class Frame
             Next
             ' Per-channel depth divided by 8 is clamped to a slider step of 1..4. 8 bits gives
             ' step 1 ("8-bit"), 16 gives step 2, and 0 from unreadable files gives 1.
-            Dim BatchMaxStep As Integer = Math.Max(1, Math.Min(4, FileMax \ 8))
+            Dim BatchMaxStep As Integer = Math.Max(BitDepths.Bit8, Math.Min(BitDepths.Bit32, FileMax \ 8))
             Dim BatchMaxBits As Integer = BatchMaxStep * 8
             val_BitDepth.Maximum = BatchMaxStep
             val_BitDepth.Value = BatchMaxStep
@@ -487,7 +487,7 @@ Public Class Frame
             ' Set the bit depth slider maximum dynamically
             Dim DepthInBits As Integer = CInt(SourceImage.Depth)
             ' The same step mapping is used here; a 16-bit-per-channel PNG gets step 2.
-            Dim DepthStep As Integer = Math.Max(1, Math.Min(4, DepthInBits \ 8))
+            Dim DepthStep As Integer = Math.Max(BitDepths.Bit8, Math.Min(BitDepths.Bit32, DepthInBits \ 8))
             ' Maximum is set before Value so the new value is within range.
             val_BitDepth.Maximum = DepthStep
             val_BitDepth.Value = DepthStep
@@ -643,7 +643,7 @@ Public Class Frame
 
         ' These assignments are correct because a true = enabled for the slider item's bit size
 
-        Dim Bit1Enabled As Boolean = True
+        Dim Bit8Enabled As Boolean = True
         Dim Bit16Enabled As Boolean = True
         Dim Bit24Enabled As Boolean = True
         Dim Bit32Enabled As Boolean = True
@@ -657,27 +657,27 @@ Public Class Frame
             Bit32Enabled = False
         ElseIf SelectedExt.Contains("ico") Then
             ' ICO is 32-bit only
-            Bit1Enabled = False
+            Bit8Enabled = False
             Bit16Enabled = False
             Bit24Enabled = False
         ElseIf SelectedExt.Contains("jpg") OrElse SelectedExt.Contains("jpeg") OrElse SelectedExt.Contains("jp2") Then
             ' JPEG/JP2 are 24-bit only
-            Bit1Enabled = False
+            Bit8Enabled = False
             Bit16Enabled = False
             Bit32Enabled = False
         ElseIf SelectedExt.Contains("webp") OrElse SelectedExt.Contains("avif") Then
             ' WebP/AVIF allow 24-bit or 32-bit
-            Bit1Enabled = False
+            Bit8Enabled = False
             Bit16Enabled = False
         End If
 
         ' Apply enable/disable to each slider item
         For Each Item As Slider.SliderItem In val_BitDepth.Items
             Select Case Item.Value
-                Case 1 : Item.Enabled = Bit1Enabled
-                Case 2 : Item.Enabled = Bit16Enabled
-                Case 3 : Item.Enabled = Bit24Enabled
-                Case 4 : Item.Enabled = Bit32Enabled
+                Case BitDepths.Bit8 : Item.Enabled = Bit8Enabled
+                Case BitDepths.Bit16 : Item.Enabled = Bit16Enabled
+                Case BitDepths.Bit24 : Item.Enabled = Bit24Enabled
+                Case BitDepths.Bit32 : Item.Enabled = Bit32Enabled
             End Select
         Next
 
@@ -858,9 +858,9 @@ Public Class Frame
                             End If
                             If chk_Grayscale.Checked Then Img.Grayscale()
                             Img.Quality = CUInt(val_Quality.Value)
-                            Dim BdValue As UInteger = CUInt(val_BitDepth.Value * 8)
+                            Dim BitDepthValue As UInteger = CUInt(val_BitDepth.Value * 8)
                             ' Depth is never raised above each file's own.
-                            Img.Depth = Math.Min(BdValue, Img.Depth)
+                            Img.Depth = Math.Min(BitDepthValue, Img.Depth)
                             Dim BatchFmt As MagickFormat = GetMagickFormat(IO.Path.GetExtension(BatchOutput).ToLower())
                             Img.Write(BatchOutput, BatchFmt)
                             Converted += 1
