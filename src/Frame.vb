@@ -325,7 +325,7 @@ Public Class Frame
         Dim QualityVal As Integer = Args.IntValue("Quality", 0)
         ' 0 or a missing value leaves the slider alone. Others are clamped to 10..100, so 150
         ' becomes 100.
-        If QualityVal > 0 Then val_Quality.Value = Math.Max(10, Math.Min(100, QualityVal))
+        If QualityVal > 0 Then val_Quality.Value = Math.Max(val_Quality.Minimum, Math.Min(val_Quality.Maximum, QualityVal))
 
         'Aspect ratio — substring match against dropdown items
         Dim AspectArg As String = Args.Value("Aspect", Nothing)
@@ -367,7 +367,7 @@ Public Class Frame
         'Hue adjustment
         Dim HueVal As Integer = Args.IntValue("Hue", 0)
         ' Hue 0 leaves the slider alone; other values are clamped to -180..180.
-        If HueVal <> 0 Then val_Hue.Value = Math.Max(-180, Math.Min(180, HueVal))
+        If HueVal <> 0 Then val_Hue.Value = Math.Max(val_Hue.Minimum, Math.Min(val_Hue.Maximum, HueVal))
 
 
     End Sub
@@ -1238,7 +1238,7 @@ Public Class Frame
             Dim Quality As String = registry.Value("Quality")
             ' CInt throws on a non-numeric value. The Catch then skips every setting after this
             ' one, so one bad entry stops the remaining restores.
-            If Quality > "" Then val_Quality.Value = Math.Max(10, Math.Min(100, CInt(Quality)))
+            If Quality > "" Then val_Quality.Value = Math.Max(val_Quality.Minimum, Math.Min(val_Quality.Maximum, CInt(Quality)))
             Dim Hue As String = registry.Value("Hue")
             If Hue > "" Then val_Hue.Value = Math.Max(val_Hue.Minimum, Math.Min(val_Hue.Maximum, CInt(Hue)))
             Dim Saturation As String = registry.Value("Saturation")
