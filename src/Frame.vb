@@ -542,8 +542,8 @@ Public Class Frame
                 ' Here we convert them to percentages
                 '-------------------------------------------------------------------------------------------------------------------
 
-                Dim Saturation As Double = CDbl(val_Saturation.Value - val_Saturation.Minimum) / CDbl(val_Saturation.Maximum - val_Saturation.Minimum) * 200.0
-                Dim Hue As Double = CDbl(val_Hue.Value - val_Hue.Minimum) / CDbl(val_Hue.Maximum - val_Hue.Minimum) * 200.0
+                Dim Saturation As Double = (val_Saturation.Value - val_Saturation.Minimum) / (val_Saturation.Maximum - val_Saturation.Minimum) * 200.0
+                Dim Hue As Double = (val_Hue.Value - val_Hue.Minimum) / (val_Hue.Maximum - val_Hue.Minimum) * 200.0
                 ' One slider unit is 200/360, about 0.56 percent. So ±1 from neutral is skipped
                 ' and ±2 (1.11 percent) is applied.
                 If Math.Abs(Saturation - 100) > 1 OrElse Math.Abs(Hue - 100) > 1 Then
@@ -851,8 +851,8 @@ Public Class Frame
                     If BatchOutput IsNot Nothing AndAlso BatchOutput.ToLower() <> File.ToLower() Then
                         Using Img As New MagickImage(File)
                             ApplyCropResize(Img)
-                            Dim Saturation As Double = CDbl(val_Saturation.Value - val_Saturation.Minimum) / CDbl(val_Saturation.Maximum - val_Saturation.Minimum) * 200.0
-                            Dim Hue As Double = CDbl(val_Hue.Value - val_Hue.Minimum) / CDbl(val_Hue.Maximum - val_Hue.Minimum) * 200.0
+                            Dim Saturation As Double = (val_Saturation.Value - val_Saturation.Minimum) / (val_Saturation.Maximum - val_Saturation.Minimum) * 200.0
+                            Dim Hue As Double = (val_Hue.Value - val_Hue.Minimum) / (val_Hue.Maximum - val_Hue.Minimum) * 200.0
                             If Math.Abs(Saturation - 100) > 1 OrElse Math.Abs(Hue - 100) > 1 Then
                                 Img.Modulate(New Percentage(100), New Percentage(Saturation), New Percentage(Hue))
                             End If
@@ -950,8 +950,8 @@ Public Class Frame
             Using Image As New MagickImage(SourcePath)
                 ApplyCropResize(Image)
 
-                Dim Saturation As Double = CDbl(val_Saturation.Value - val_Saturation.Minimum) / CDbl(val_Saturation.Maximum - val_Saturation.Minimum) * 200.0
-                Dim Hue As Double = CDbl(val_Hue.Value - val_Hue.Minimum) / CDbl(val_Hue.Maximum - val_Hue.Minimum) * 200.0
+                Dim Saturation As Double = (val_Saturation.Value - val_Saturation.Minimum) / (val_Saturation.Maximum - val_Saturation.Minimum) * 200.0
+                Dim Hue As Double = (val_Hue.Value - val_Hue.Minimum) / (val_Hue.Maximum - val_Hue.Minimum) * 200.0
                 If Math.Abs(Saturation - 100) > 1 OrElse Math.Abs(Hue - 100) > 1 Then
                     Image.Modulate(New Percentage(100), New Percentage(Saturation), New Percentage(Hue))
                 End If
@@ -1111,8 +1111,8 @@ Public Class Frame
     Private Shared Sub SetFromRatio(Img As MagickImage, RatioW As Integer, RatioH As Integer, ByRef TargetW As Integer, ByRef TargetH As Integer)
         ' For 4000x3000 (1.33) at 16:9 (1.78), the width is kept and H = 4000/1.78 = 2250. For
         ' 6000x2000 (3.0), the height is kept and W = 3556.
-        Dim SourceRatio As Double = CDbl(Img.Width) / CDbl(Img.Height)
-        Dim TargetRatio As Double = CDbl(RatioW) / CDbl(RatioH)
+        Dim SourceRatio As Double = Img.Width / Img.Height
+        Dim TargetRatio As Double = RatioW / RatioH
         If SourceRatio > TargetRatio Then
             TargetH = CInt(Img.Height)
             TargetW = CInt(TargetH * TargetRatio)

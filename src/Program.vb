@@ -189,16 +189,16 @@ Module Program
                         ' Resolve aspect ratio into concrete width/height.
                         ' Constrain to the source image's longer matching
                         ' dimension so height is used when it's the bound.
-                        Dim r As Double = CDbl(image.Width) / CDbl(image.Height)
-                        Dim aspectW As Double = CDbl(aspectX) / CDbl(aspectY)
-                        If r > aspectW Then
+                        Dim sourceRatio As Double = image.Width / image.Height
+                        Dim targetRatio As Double = aspectX / aspectY
+                        If sourceRatio > targetRatio Then
                             ' Source is wider than target: fit by height
                             targetHeight = image.Height
-                            targetWidth = CInt(targetHeight * aspectW)
+                            targetWidth = CInt(targetHeight * targetRatio)
                         Else
                             ' Source is taller than or equal to target: fit by width
                             targetWidth = image.Width
-                            targetHeight = CInt(targetWidth / aspectW)
+                            targetHeight = CInt(targetWidth / targetRatio)
                         End If
                     End If
                 End If
@@ -229,11 +229,11 @@ Module Program
                     End If
                     Console.WriteLine($"  Resized to {image.Width}x{image.Height} ({mode})")
                 ElseIf targetWidth > 0 Then
-                    Dim ratio As Double = CDbl(targetWidth) / CDbl(image.Width)
+                    Dim ratio As Double = targetWidth / image.Width
                     image.Resize(CUInt(targetWidth), CUInt(image.Height * ratio))
                     Console.WriteLine($"  Resized to {image.Width}x{image.Height}")
                 ElseIf targetHeight > 0 Then
-                    Dim ratio As Double = CDbl(targetHeight) / CDbl(image.Height)
+                    Dim ratio As Double = targetHeight / image.Height
                     image.Resize(CUInt(image.Width * ratio), CUInt(targetHeight))
                     Console.WriteLine($"  Resized to {image.Width}x{image.Height}")
                 End If
