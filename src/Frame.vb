@@ -441,10 +441,9 @@ Public Class Frame
             ' Per-channel depth divided by 8 is clamped to a slider step of 1..4. 8 bits gives
             ' step 1 ("8-bit"), 16 gives step 2, and 0 from unreadable files gives 1.
             Dim BatchMaxStep As Integer = Math.Max(BitDepths.Bit8, Math.Min(BitDepths.Bit32, FileMax \ 8))
-            Dim BatchMaxBits As Integer = BatchMaxStep * 8
             val_BitDepth.Maximum = BatchMaxStep
             val_BitDepth.Value = BatchMaxStep
-            val_BitDepth.ValueDisplay = BatchMaxBits.ToString() & "-bit"
+            val_BitDepth.ValueDisplay = (BatchMaxStep * 8).ToString() & "-bit"
             'Note that if bit depths are mixed in the batch - unlikely but possible!
             If FileMin < FileMax Then InfoLabel.Text = $"Note: some files are {FileMin}-bit"
 
@@ -492,8 +491,7 @@ Public Class Frame
             val_BitDepth.Maximum = DepthStep
             val_BitDepth.Value = DepthStep
             'Use the approrpiate number label on the slider
-            Dim DepthDisplay As String = (DepthStep * 8).ToString() & "-bit"
-            val_BitDepth.ValueDisplay = DepthDisplay
+            val_BitDepth.ValueDisplay = (DepthStep * 8).ToString() & "-bit"
 
             '-------------------------------------------------------------------------------
             ' Now create a temporary bitmap for display from the original image
@@ -1205,8 +1203,7 @@ Public Class Frame
     ''' </summary>
     Private Sub SaveSettings()
         Try
-            Dim FormatIndex As Integer = OutputFormatList.SelectedIndex
-            registry.Value("OutputFormat") = FormatIndex.ToString()
+            registry.Value("OutputFormat") = OutputFormatList.SelectedIndex.ToString()
             registry.Value("AspectRatio") = If(AspectRatioList.SelectedItem?.ToString(), "Free ratio")
             registry.Value("Fit") = chk_Fit.Checked.ToString()
             ' The command line reads the format as an extension and the mode as Fit or Fill.

@@ -125,8 +125,7 @@ Module Program
             ' The default output sits beside the input. If the format matches the source
             ' extension, the output path is the source file itself.
             outputPath = Path.Combine(Path.GetDirectoryName(InputPath),
-                                       $"{Path.GetFileNameWithoutExtension(InputPath)}" &
-                                       $".{fmt.TrimStart("."c)}")
+                                       $"{Path.GetFileNameWithoutExtension(InputPath)}.{fmt.TrimStart("."c)}")
         End If
 
         Try
