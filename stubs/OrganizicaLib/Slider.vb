@@ -165,7 +165,7 @@ Public Class Slider
 
     Private Function ValueAt(X As Integer) As Integer
         Dim Track As Rectangle = TrackBounds()
-        Dim Fraction As Double = Math.Max(0.0, Math.Min(1.0, (X - Track.Left) / CDbl(Math.Max(1, Track.Width))))
+        Dim Fraction As Double = Math.Max(0.0, Math.Min(1.0, (X - Track.Left) / Math.Max(1, Track.Width)))
         Return CInt(Math.Round(MinimumValue + Fraction * (MaximumValue - MinimumValue)))
     End Function
 
@@ -213,7 +213,7 @@ Public Class Slider
     Private Function XOf(AtValue As Integer) As Integer
         Dim Track As Rectangle = TrackBounds()
         If MaximumValue = MinimumValue Then Return Track.Left
-        Return Track.Left + CInt((AtValue - MinimumValue) / CDbl(MaximumValue - MinimumValue) * Track.Width)
+        Return Track.Left + CInt((AtValue - MinimumValue) / (MaximumValue - MinimumValue) * Track.Width)
     End Function
 
     Protected Overrides Sub OnPaint(e As PaintEventArgs)
